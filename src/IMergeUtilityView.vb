@@ -8,10 +8,10 @@ Imports TALMEBEX.Infrastructure.Interface.BusinessEntities
 Public Interface IMergeUtilityView
 
    ''' <summary>
-   ''' The two flags are separate, so each call states both whether this bind is for a retrieval
-   ''' and whether it is for a merge.
+   ''' The two flags are separate: each call states whether this bind is for a retrieval, and
+   ''' only a merge that moved income determinations states ismerge.
    ''' </summary>
-   Sub BindData(ByVal isRetrieval As Boolean, ByVal ismerge As Boolean)
+   Sub BindData(ByVal isRetrieval As Boolean, Optional ByVal ismerge As Boolean = False)
     ''' <summary>
     ''' Card pseudo IDs are Guid?, so callers must handle Nothing before comparing or copying
     ''' them.
