@@ -1,13 +1,4 @@
-Imports TALMEBEX.ClinicProxyService
-Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
-Imports TALMEBEX.Infrastructure.Interface
-
 Public Class RetrieveSaveTests
-    Private Shared Function StoredFamily(session As Session, number As Integer) As cBenefitFamily
-        Dim dataset = session.Shell.RootWorkItem.Services.Get(Of IClinicProxyService)().GetBenefitFamilyByFFFamilyId(number, True, True, True)
-        Return If(dataset Is Nothing, Nothing, FromXml(Of cBenefitFamilyDatasetEntity)(dataset.Xml).cBenefitFamilyList(0))
-    End Function
-
     Private Shared Sub MergeMariasComment(session As Session)
         session.Retrieve("1001", "1002")
         session.Check("Maria Lopez", "Comments", "Moved from the county office")
@@ -58,11 +49,11 @@ Public Class RetrieveSaveTests
 
             Assert.Equal({"Are you sure you want to Save these changes?"}, session.Shown)
             Assert.Empty(session.Pending())
-            Dim stored = StoredFamily(session, 1002).cFamilyMemberList(0).cParticipantList(0)
+            Dim stored = session.Stored(1002).cBenefitFamilyList(0).cFamilyMemberList(0).cParticipantList(0)
             Assert.Equal({"Duplicate record made at the east clinic", "Moved from the county office"}, stored.cCommentList.Select(Function(c) c.CommentTx))
             Assert.Equal(stored.ID, stored.cAnthroList.Single().Part_ID)
             Assert.Equal(2, session.Texts("To", "Maria Lopez", "Comments").Count)
-            Assert.Single(StoredFamily(session, 1001).cFamilyMemberList(0).cParticipantList(0).cCommentList)
+            Assert.Single(session.Stored(1001).cBenefitFamilyList(0).cFamilyMemberList(0).cParticipantList(0).cCommentList)
         End Using
     End Sub
 

@@ -1,5 +1,8 @@
 Imports System.Reflection
 Imports Microsoft.Practices.CompositeUI.EventBroker
+Imports TALMEBEX.ClinicProxyService
+Imports TALMEBEX.ClinicServicesDataModule.Interface.BusinessEntities
+Imports TALMEBEX.Infrastructure.Interface
 Imports TALMEBEX.MergeUtility
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -88,6 +91,12 @@ Friend Class Session
         Dim presenter = Shell.RootWorkItem.WorkItems.OfType(Of Object)().SelectMany(Function(w) DirectCast(w, Microsoft.Practices.CompositeUI.WorkItem).Items.OfType(Of MergeUtilityViewPresenter)()).Single()
         Dim entity = DirectCast(GetType(MergeUtilityViewPresenter).GetField("_mergeDataEntity", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(presenter), [Interface].BusinessEntities.cMergeUtilityEntity)
         Return entity.cMergeUtilityDataChangeList.Select(Function(c) c.TableName & ": " & c.RecordId.Count).ToList()
+    End Function
+
+    ''' <summary>The family's dataset as the clinic server now holds it, or Nothing.</summary>
+    Public Function Stored(number As Integer) As cBenefitFamilyDatasetEntity
+        Dim dataset = Shell.RootWorkItem.Services.Get(Of IClinicProxyService)().GetBenefitFamilyByFFFamilyId(number, True, True, True)
+        Return If(dataset Is Nothing, Nothing, FromXml(Of cBenefitFamilyDatasetEntity)(dataset.Xml))
     End Function
 
     Private Sub AnswerMessageBoxes(sender As Object, e As EventArgs)
