@@ -1959,7 +1959,7 @@ Public Class MergeUtilityViewPresenter
             For Each focusMessage In _errorMessages
                 If focusMessage.MessageBoxType.HasValue Then
                     If focusMessage.MessageBoxType.Value = 16 Then
-                        validationErrors.Equals(focusMessage)
+                        validationErrors.Add(focusMessage)
                     End If
                 End If
             Next

@@ -73,4 +73,21 @@ Public Class RetrieveSaveTests
             Assert.Single(session.Texts("To", "Maria Lopez", "Comments"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub SavingFromRefreshIsRefusedWhileTheBoardShowsErrors()
+        Using session As New Session()
+            MergeMariasComment(session)
+            session.Check("Maria Lopez", "Comments", "Prefers morning appointments")
+            session.Select("To", "Sofia Lopez")
+            session.Press("Merge")
+            session.Answer(DialogResult.Yes)
+            session.Press("Refresh")
+
+            Assert.Equal("Do you want to save your changes?", session.Shown(0))
+            Assert.StartsWith("The participants cannot be merged", session.Shown(1))
+            Assert.Equal({"Comment: 1", "Anthro: 1"}, session.Pending())
+            Assert.Single(session.Stored(1002).cBenefitFamilyList(0).cFamilyMemberList(0).cParticipantList(0).cCommentList)
+        End Using
+    End Sub
 End Class
