@@ -92,8 +92,8 @@ Partial Public Class MergeUtilityView
         _binding = True
         Fill(tvFrom, _presenter.FromFamily)
         Fill(tvTo, _presenter.ToFamily)
-        tvFrom.SelectedNode = ParticipantNode(tvFrom, fromPart)
-        tvTo.SelectedNode = ParticipantNode(tvTo, toPart)
+        Reselect(tvFrom, fromPart)
+        Reselect(tvTo, toPart)
         _binding = False
 
         If ismerge AndAlso fromPart IsNot Nothing AndAlso toPart IsNot Nothing Then
@@ -203,6 +203,12 @@ Partial Public Class MergeUtilityView
         Return ParticipantNode(tree, If(participant Is Nothing, Nothing, New Guid?(participant.ID)))
     End Function
 
+    ''' <summary>Selects and opens the participant's node again after the tree was built anew.</summary>
+    Private Shared Sub Reselect(ByVal tree As TreeView, ByVal participant As cParticipant)
+        tree.SelectedNode = ParticipantNode(tree, participant)
+        tree.SelectedNode?.Expand()
+    End Sub
+
     ''' <summary>The participant whose node, or a node under it, is selected.</summary>
     Private Shared Function SelectedParticipantNode(ByVal tree As TreeView) As TreeNode
         Dim node = tree.SelectedNode
@@ -210,6 +216,11 @@ Partial Public Class MergeUtilityView
             node = node.Parent
         Loop
         Return node
+    End Function
+
+    Private Shared Function ParticipantOf(ByVal tree As TreeView) As cParticipant
+        Dim node = SelectedParticipantNode(tree)
+        Return If(node Is Nothing, Nothing, DirectCast(node.Tag, cParticipant))
     End Function
 
     Private ReadOnly Property FromFamilyNode As TreeNode
@@ -272,15 +283,13 @@ Partial Public Class MergeUtilityView
 
     Public ReadOnly Property FromParticipant As cParticipant Implements IMergeUtilityView.FromParticipant
         Get
-            Dim node = SelectedParticipantNode(tvFrom)
-            Return If(node Is Nothing, Nothing, DirectCast(node.Tag, cParticipant))
+            Return ParticipantOf(tvFrom)
         End Get
     End Property
 
     Public ReadOnly Property ToParticipant As cParticipant Implements IMergeUtilityView.ToParticipant
         Get
-            Dim node = SelectedParticipantNode(tvTo)
-            Return If(node Is Nothing, Nothing, DirectCast(node.Tag, cParticipant))
+            Return ParticipantOf(tvTo)
         End Get
     End Property
 
