@@ -1,13 +1,4 @@
 Public Class RetrieveSaveTests
-    Private Shared Sub MergeMariasComment(session As Session)
-        session.Retrieve("1001", "1002")
-        session.Check("Maria Lopez", "Comments", "Moved from the county office")
-        session.Node("From", "Maria Lopez", "Anthros").Nodes(0).Checked = True
-        session.Select("From", "Maria Lopez")
-        session.Select("To", "Maria Lopez")
-        session.Press("Merge")
-    End Sub
-
     <Fact>
     Public Sub RetrieveFillsBothTreesAndEnablesTheButtons()
         Using session As New Session()
@@ -43,7 +34,7 @@ Public Class RetrieveSaveTests
     <Fact>
     Public Sub SaveSendsTheMergeAndRereadsWhatTheServerHolds()
         Using session As New Session()
-            MergeMariasComment(session)
+            session.MergeMariasComment()
             session.Answer(DialogResult.Yes)
             session.Press("&Save")
 
@@ -60,7 +51,7 @@ Public Class RetrieveSaveTests
     <Fact>
     Public Sub RefreshWithPendingChangesAsksFirst()
         Using session As New Session()
-            MergeMariasComment(session)
+            session.MergeMariasComment()
             session.Answer(DialogResult.Cancel)
             session.Press("Refresh")
 
@@ -77,7 +68,7 @@ Public Class RetrieveSaveTests
     <Fact>
     Public Sub SavingFromRefreshIsRefusedWhileTheBoardShowsErrors()
         Using session As New Session()
-            MergeMariasComment(session)
+            session.MergeMariasComment()
             session.Check("Maria Lopez", "Comments", "Prefers morning appointments")
             session.Select("To", "Sofia Lopez")
             session.Press("Merge")
@@ -88,6 +79,25 @@ Public Class RetrieveSaveTests
             Assert.StartsWith("The participants cannot be merged", session.Shown(1))
             Assert.Equal({"Comment: 1", "Anthro: 1"}, session.Pending())
             Assert.Single(session.Stored(1002).cBenefitFamilyList(0).cFamilyMemberList(0).cParticipantList(0).cCommentList)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveIsRefusedWhileAFromParticipantLacksAnApplication()
+        Using session As New Session()
+            session.Retrieve("1001", "1002")
+            For Each application As TreeNode In session.Node("From", "Maria Lopez", "Applications").Nodes
+                application.Checked = True
+            Next
+            session.Select("From", "Maria Lopez")
+            session.Select("To", "Maria Lopez")
+            session.Press("Merge")
+            session.Answer(DialogResult.Yes)
+            session.Press("&Save")
+
+            Assert.Equal("Maria Lopez has no Application.", session.Shown(1).Trim())
+            Assert.Contains("Application: 2", session.Pending())
+            Assert.Single(session.Stored(1002).cBenefitFamilyList(0).cFamilyMemberList(0).cParticipantList(0).cApplicationList)
         End Using
     End Sub
 End Class

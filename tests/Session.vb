@@ -73,6 +73,16 @@ Friend Class Session
         Find(Of TreeView)("tv" & tree).SelectedNode = Node(tree, path)
     End Sub
 
+    ''' <summary>Merges a comment and an anthro of Maria Lopez from family 1001 into family 1002.</summary>
+    Public Sub MergeMariasComment()
+        Retrieve("1001", "1002")
+        Check("Maria Lopez", "Comments", "Moved from the county office")
+        Node("From", "Maria Lopez", "Anthros").Nodes(0).Checked = True
+        [Select]("From", "Maria Lopez")
+        [Select]("To", "Maria Lopez")
+        Press("Merge")
+    End Sub
+
     ''' <summary>Message boxes that the next steps show get these answers, in turn.</summary>
     Public Sub Answer(ParamArray answers() As DialogResult)
         Array.ForEach(answers, AddressOf _answers.Enqueue)

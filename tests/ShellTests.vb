@@ -1,5 +1,5 @@
 Imports TALMEBEX.Infrastructure.Interface
-Imports TALMEBEX.MergeUtility
+Imports TALMEBEX.SecurityController.Interface.Services
 
 Public Class ShellTests
     <Fact>
@@ -28,6 +28,31 @@ Public Class ShellTests
             Assert.False(session.Shell.MessageBoard.Visible)
             session.Fire("CloseYourView", New EventArgs(Of Boolean)(True))
             Assert.Empty(session.Shown)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheWindowWithPendingChangesCanBeCancelled()
+        Using session As New Session()
+            session.MergeMariasComment()
+            session.Answer(DialogResult.Cancel)
+            session.Shell.Close()
+
+            Assert.Equal({"Do you want to save your changes?"}, session.Shown)
+            Assert.True(session.Shell.Visible)
+            Assert.NotNull(session.View)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UserWithoutAccessGetsAReadOnlyScreen()
+        Using session As New Session()
+            session.Shell.RootWorkItem.Services.Add(Of ISecurityService)(New SecurityService(New Dictionary(Of String, String)))
+            session.Fire("CloseYourView", New EventArgs(Of Boolean)(True))
+            session.Fire("Merge Utility", EventArgs.Empty)
+
+            Assert.False(session.Find(Of Button)("btnRetrieve").Enabled)
+            Assert.True(session.Find(Of TextBox)("txtFromFamily").ReadOnly)
         End Using
     End Sub
 End Class
