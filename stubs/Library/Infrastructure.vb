@@ -189,7 +189,6 @@ Namespace TALMEBEX.Infrastructure.Interface.Services
 
     Public Interface IEntityTranslatorService
         Function Translate(Of T)(source As Object) As T
-        Function Translate(targetType As Type, source As Object) As Object
         Sub RegisterEntityTranslator(translator As IEntityTranslator)
         Sub RemoveEntityTranslator(translator As IEntityTranslator)
     End Interface
@@ -230,7 +229,7 @@ Namespace TALMEBEX.Infrastructure.Library.EntityTranslators
             Return CType(Translate(GetType(T), source), T)
         End Function
 
-        Public Function Translate(targetType As Type, source As Object) As Object Implements IEntityTranslatorService.Translate
+        Private Function Translate(targetType As Type, source As Object) As Object
             If source Is Nothing Then Return Nothing
             If targetType.IsArray Then
                 Dim items = DirectCast(source, Array)
