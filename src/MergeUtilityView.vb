@@ -199,13 +199,9 @@ Partial Public Class MergeUtilityView
         Return AllNodes(tree.Nodes).FirstOrDefault(Function(n) TypeOf n.Tag Is cParticipant AndAlso DirectCast(n.Tag, cParticipant).ID.Equals(participantID))
     End Function
 
-    Private Shared Function ParticipantNode(ByVal tree As TreeView, ByVal participant As cParticipant) As TreeNode
-        Return ParticipantNode(tree, If(participant Is Nothing, Nothing, New Guid?(participant.ID)))
-    End Function
-
     ''' <summary>Selects and opens the participant's node again after the tree was built anew.</summary>
     Private Shared Sub Reselect(ByVal tree As TreeView, ByVal participant As cParticipant)
-        tree.SelectedNode = ParticipantNode(tree, participant)
+        tree.SelectedNode = ParticipantNode(tree, participant?.ID)
         tree.SelectedNode?.Expand()
     End Sub
 
