@@ -1953,7 +1953,7 @@ Public Class MergeUtilityViewPresenter
         Dim answer As DialogResult
         Dim validationErrors As New TALMEBEX.Infrastructure.Interface.BusinessEntities.ClientList(Of cErrorMessage)
 
-        If _mergeDataEntity.cMergeUtilityDataChangeList.Count > 0 OrElse (Not _toFamilyDataset Is Nothing AndAlso _toFamilyDataset.CheckIfSaveNeeded) Then
+        If _mergeDataEntity.cMergeUtilityDataChangeList.Count > 0 OrElse (Not _toFamilyDataset Is Nothing AndAlso _toFamilyDataset.CheckIfSaveNeeded) OrElse (Not _fromFamilyDataset Is Nothing AndAlso _fromFamilyDataset.CheckIfSaveNeeded) Then
             answer = MessageBox.Show(WorkItem.Services.Get(Of IErrorMessageService)(True).GetErrorMessage(9041).PublicErrorDc, "Save Confirmation", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
 
             For Each focusMessage In _errorMessages
