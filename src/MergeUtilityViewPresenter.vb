@@ -740,7 +740,7 @@ Public Class MergeUtilityViewPresenter
                             Dim riskHeader As cRiskHeader = fromParticipant.cRiskHeaderList(counter).CloneMe
                             riskHeader.Part_ID = toParticipant.ID
                             CreateMergeData("RiskHeader", toParticipant.ID, riskHeader.ID)
-                            toParticipant.cRiskHeaderList.Add(fromParticipant.cRiskHeaderList(counter))
+                            toParticipant.cRiskHeaderList.Add(riskHeader)
                             fromParticipant.cRiskHeaderList.RemoveAt(counter)
                         Else
                             counter += 1
