@@ -53,6 +53,7 @@ Namespace EntityTranslators
         Protected Overrides Function ServiceToBusiness(service As IEntityTranslatorService, value As MergeUtilityEntity) As cMergeUtilityEntity
             Dim result = New cMergeUtilityEntity With {
                     .Disconnected = value.Disconnected,
+                    .SessionID = value.SessionID,
                     .FromId = value.FromId,
                     .ServiceMessages = New TALMEBEX.Infrastructure.Interface.BusinessEntities.ClientList(Of String)(value.ServiceMessages),
                     .ToId = value.ToId}
