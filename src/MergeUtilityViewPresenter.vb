@@ -1958,7 +1958,7 @@ Public Class MergeUtilityViewPresenter
 
             For Each focusMessage In _errorMessages
                 If focusMessage.MessageBoxType.HasValue Then
-                    If focusMessage.MessageBoxType.Value = 16 Then
+                    If focusMessage.MessageBoxType.Value = MsgBoxStyle.Critical Then
                         validationErrors.Add(focusMessage)
                     End If
                 End If
@@ -2225,7 +2225,7 @@ Public Class MergeUtilityViewPresenter
     End Function
 
     ''' <summary>
-    ''' Shows only when at least one message has MessageBoxType 16, but then lists every message,
+    ''' Shows only when at least one message has MessageBoxType MsgBoxStyle.Critical, but then lists every message,
     ''' including the other kinds.
     ''' </summary>
     Private Sub PopupValidationErrors()
@@ -2392,8 +2392,8 @@ Public Class MergeUtilityViewPresenter
 
         For Each ErrorMessage In _errorMessages
             If ErrorMessage.MessageBoxType.HasValue Then
-                ' Type 16 marks validation errors; other types are left out.
-                If ErrorMessage.MessageBoxType.Value = 16 Then ' this is for validation
+                ' Critical marks validation errors; other types are left out.
+                If ErrorMessage.MessageBoxType.Value = MsgBoxStyle.Critical Then ' this is for validation
                     ErrorMessages.Add(ErrorMessage)
                 End If
             End If

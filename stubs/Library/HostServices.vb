@@ -9,7 +9,7 @@ Namespace TALMEBEX.ErrorMessageController.Interface.BusinessEntities
     Public Class cErrorMessage
         Public Property PublicErrorCd As Integer
         Public Property PublicErrorDc As String
-        ''' <summary>16 marks an error that blocks; other values are warnings and questions.</summary>
+        ''' <summary>MsgBoxStyle.Critical (16) marks an error that blocks; other values are warnings and questions.</summary>
         Public Property MessageBoxType As Integer?
     End Class
 End Namespace
