@@ -233,11 +233,11 @@ Public Class MergeUtilityViewPresenter
         If Not String.IsNullOrEmpty(fbdm.CharacterValue) Then
             ' Trimmed and upper-cased before comparing. EBT and FI exclude each other because both
             ' test the same value.
-            If fbdm.CharacterValue.Trim.ToUpper = "EBT".ToUpper Then
+            If fbdm.CharacterValue.Trim.ToUpper = "EBT" Then
                 _isEBT = True
             End If
 
-            If fbdm.CharacterValue.Trim.ToUpper = "FI".ToUpper Then
+            If fbdm.CharacterValue.Trim.ToUpper = "FI" Then
                 _isFI = True
             End If
         End If
@@ -483,9 +483,7 @@ Public Class MergeUtilityViewPresenter
             Dim thisEvent = New cMergeUtilityDataChange
             thisEvent.TableName = tableName
             thisEvent.ChangeToId = changeToId
-            Dim recordIdList As New List(Of Guid)
-            recordIdList.Add(recordId)
-            thisEvent.RecordId = recordIdList
+            thisEvent.RecordId = New List(Of Guid) From {recordId}
             _mergeDataEntity.cMergeUtilityDataChangeList.Add(thisEvent)
         End If
 
@@ -511,9 +509,7 @@ Public Class MergeUtilityViewPresenter
             thisEvent.TableName = tableName
             thisEvent.ChangeToId = Guid.Empty
             thisEvent.SetClause = setClause
-            Dim recordIdList As New List(Of Guid)
-            recordIdList.Add(recordId)
-            thisEvent.RecordId = recordIdList
+            thisEvent.RecordId = New List(Of Guid) From {recordId}
             _mergeDataEntity.cMergeUtilityDataChangeList.Add(thisEvent)
         End If
 
@@ -1852,8 +1848,7 @@ Public Class MergeUtilityViewPresenter
 
             For Each familyMember In benefitFamilyDataset.cBenefitFamilyList(0).cFamilyMemberList
                 For Each participant In familyMember.cParticipantList
-                    Dim thisParticipant As cParticipant = participant
-                    With thisParticipant
+                    With participant
                         .FamilyMember = familyMember
                         .IsInterpreterNeeded = benefitFamilyDataset.cBenefitFamilyList(0).NeedInterpreterIn
                         .AppointmentHistory = benefitFamilyDataset.cBenefitFamilyList(0).cAppointmentHistoryReadOnlyList
