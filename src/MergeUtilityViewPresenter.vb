@@ -468,23 +468,23 @@ Public Class MergeUtilityViewPresenter
     ''' MergeBenefitFamilyData.
     ''' </summary>
     Private Sub CreateMergeData(ByVal tableName As String, ByVal changeToId As Guid, ByVal recordId As Guid)
-        Dim eventFound As Boolean = False
-        For Each thisEvent In _mergeDataEntity.cMergeUtilityDataChangeList
-            If thisEvent.TableName.Equals(tableName, StringComparison.CurrentCultureIgnoreCase) Then
-                If thisEvent.ChangeToId.Equals(changeToId) Then
-                    thisEvent.RecordId.Add(recordId)
-                    eventFound = True
+        Dim changeFound As Boolean = False
+        For Each thisChange In _mergeDataEntity.cMergeUtilityDataChangeList
+            If thisChange.TableName.Equals(tableName, StringComparison.CurrentCultureIgnoreCase) Then
+                If thisChange.ChangeToId.Equals(changeToId) Then
+                    thisChange.RecordId.Add(recordId)
+                    changeFound = True
                     Exit For
                 End If
             End If
         Next
 
-        If Not eventFound Then
-            Dim thisEvent = New cMergeUtilityDataChange
-            thisEvent.TableName = tableName
-            thisEvent.ChangeToId = changeToId
-            thisEvent.RecordId = New List(Of Guid) From {recordId}
-            _mergeDataEntity.cMergeUtilityDataChangeList.Add(thisEvent)
+        If Not changeFound Then
+            Dim thisChange = New cMergeUtilityDataChange
+            thisChange.TableName = tableName
+            thisChange.ChangeToId = changeToId
+            thisChange.RecordId = New List(Of Guid) From {recordId}
+            _mergeDataEntity.cMergeUtilityDataChangeList.Add(thisChange)
         End If
 
     End Sub
@@ -495,22 +495,22 @@ Public Class MergeUtilityViewPresenter
     ''' text both match. Two different descriptions therefore give two separate changes.
     ''' </summary>
     Private Sub CreateMergeData(ByVal tableName As String, ByVal setClause As String, ByVal recordId As Guid)
-        Dim eventFound As Boolean = False
-        For Each thisEvent In _mergeDataEntity.cMergeUtilityDataChangeList
-            If thisEvent.TableName.Equals(tableName, StringComparison.CurrentCultureIgnoreCase) AndAlso thisEvent.SetClause.Equals(setClause) Then
-                thisEvent.RecordId.Add(recordId)
-                eventFound = True
+        Dim changeFound As Boolean = False
+        For Each thisChange In _mergeDataEntity.cMergeUtilityDataChangeList
+            If thisChange.TableName.Equals(tableName, StringComparison.CurrentCultureIgnoreCase) AndAlso thisChange.SetClause.Equals(setClause) Then
+                thisChange.RecordId.Add(recordId)
+                changeFound = True
                 Exit For
             End If
         Next
 
-        If Not eventFound Then
-            Dim thisEvent = New cMergeUtilityDataChange
-            thisEvent.TableName = tableName
-            thisEvent.ChangeToId = Guid.Empty
-            thisEvent.SetClause = setClause
-            thisEvent.RecordId = New List(Of Guid) From {recordId}
-            _mergeDataEntity.cMergeUtilityDataChangeList.Add(thisEvent)
+        If Not changeFound Then
+            Dim thisChange = New cMergeUtilityDataChange
+            thisChange.TableName = tableName
+            thisChange.ChangeToId = Guid.Empty
+            thisChange.SetClause = setClause
+            thisChange.RecordId = New List(Of Guid) From {recordId}
+            _mergeDataEntity.cMergeUtilityDataChangeList.Add(thisChange)
         End If
 
     End Sub
@@ -862,13 +862,13 @@ Public Class MergeUtilityViewPresenter
             Next
 
 
-            For Each anthro In View.SelectedParticipantBloodworks
-                Dim thisBloodwork As cBloodWork = anthro.CloneMe
+            For Each bloodwork In View.SelectedParticipantBloodworks
+                Dim thisBloodwork As cBloodWork = bloodwork.CloneMe
                 thisBloodwork.Part_ID = toParticipant.ID
                 CreateMergeData("BloodWork", toParticipant.ID, thisBloodwork.ID)
 
                 toParticipant.cBloodWorkList.Add(thisBloodwork)
-                fromParticipant.cBloodWorkList.Remove(anthro)
+                fromParticipant.cBloodWorkList.Remove(bloodwork)
             Next
 
 
@@ -894,8 +894,8 @@ Public Class MergeUtilityViewPresenter
                 fromParticipant.cParticipantCarePlanList.Remove(carePlan)
             Next
 
-            For Each pregerancy In View.SelectedParticipantPregnancies
-                Dim newPreg As cPregnancy = pregerancy.CloneMe
+            For Each pregnancy In View.SelectedParticipantPregnancies
+                Dim newPreg As cPregnancy = pregnancy.CloneMe
                 newPreg.Part_ID = toParticipant.ID
                 CreateMergeData("Pregnancy", toParticipant.ID, newPreg.ID)
 
@@ -917,7 +917,7 @@ Public Class MergeUtilityViewPresenter
                 Next
 
                 toParticipant.cPregnancyList.Add(newPreg)
-                fromParticipant.cPregnancyList.Remove(pregerancy)
+                fromParticipant.cPregnancyList.Remove(pregnancy)
             Next
 
             For Each interviewInfant In View.SelectedParticipantInterviewInfants
@@ -990,20 +990,20 @@ Public Class MergeUtilityViewPresenter
                 Next
 
                 'Change the EBTIssuance to the new RX
-                Dim ebtidsToRemove As New ClientList(Of cParticipantEBTIssuance)
+                Dim ebtIssuancesToRemove As New ClientList(Of cParticipantEBTIssuance)
 
                 ' EBT issuances under the moved RX, matched by PRx_ID, move the same way.
                 For Each ebti In fromParticipant.cParticipantEBTIssuanceList
                     If ebti.PRx_ID = rx.ID Then
-                        Dim newEBTID As cParticipantEBTIssuance = ebti.CloneMe()
-                        newEBTID.Part_ID = View.ToParticipant.ID
-                        CreateMergeData("ParticipantEBTIssuance", toParticipant.ID, newEBTID.ID)
-                        toParticipant.cParticipantEBTIssuanceList.Add(newEBTID)
-                        ebtidsToRemove.Add(ebti)
+                        Dim newEBTIssuance As cParticipantEBTIssuance = ebti.CloneMe()
+                        newEBTIssuance.Part_ID = View.ToParticipant.ID
+                        CreateMergeData("ParticipantEBTIssuance", toParticipant.ID, newEBTIssuance.ID)
+                        toParticipant.cParticipantEBTIssuanceList.Add(newEBTIssuance)
+                        ebtIssuancesToRemove.Add(ebti)
                     End If
                 Next
 
-                For Each Ebti In ebtidsToRemove
+                For Each Ebti In ebtIssuancesToRemove
                     View.FromParticipant.cParticipantEBTIssuanceList.Remove(Ebti)
                 Next
 
@@ -1210,13 +1210,13 @@ Public Class MergeUtilityViewPresenter
                     FromFamily.cMotorVoterList.Remove(motorVoter)
                 Next
 
-                For Each sacnndoc In View.SelectedFamilySacnnedDocuments
-                    Dim newsacnnDoc As cScannedDocument = sacnndoc.CloneMe
-                    newsacnnDoc.BFam_ID = ToFamily.ID
-                    CreateMergeData("ScannedDocument", ToFamily.ID, newsacnnDoc.ID)
+                For Each scannedDoc In View.SelectedFamilySacnnedDocuments
+                    Dim newScannedDoc As cScannedDocument = scannedDoc.CloneMe
+                    newScannedDoc.BFam_ID = ToFamily.ID
+                    CreateMergeData("ScannedDocument", ToFamily.ID, newScannedDoc.ID)
 
-                    ToFamily.cScannedDocumentList.Add(newsacnnDoc)
-                    FromFamily.cScannedDocumentList.Remove(sacnndoc)
+                    ToFamily.cScannedDocumentList.Add(newScannedDoc)
+                    FromFamily.cScannedDocumentList.Remove(scannedDoc)
                 Next
 
                 For Each carePlan In View.SelectedFamilyCarePlans
@@ -1451,18 +1451,18 @@ Public Class MergeUtilityViewPresenter
             End If
 
             If View.ParticipantEBTCardsAreChecked Then
-                Dim fromIncomFamily As cIncomeFamily = FromFamily.GetIncomeFamily(View.FromParticipant.FullNameFirstNameFirst)
+                Dim fromIncomeFamily As cIncomeFamily = FromFamily.GetIncomeFamily(View.FromParticipant.FullNameFirstNameFirst)
 
                 ' Two active cards conflict. The From card node is highlighted through its pseudo
                 ' ID, since the tree has no real record for it.
-                If ActiveEBTCardExists(fromIncomFamily) AndAlso ActiveEBTCardExists(ToFamily.GetIncomeFamily(View.ToParticipant.FullNameFirstNameFirst)) Then
+                If ActiveEBTCardExists(fromIncomeFamily) AndAlso ActiveEBTCardExists(ToFamily.GetIncomeFamily(View.ToParticipant.FullNameFirstNameFirst)) Then
                     AddError(80006)
                     retVal = False
                     Ids.Add(View.FromParticiapntEBTCardPseudoID)
                 End If
 
                 ' An active From card with unsent benefits or transactions blocks the move.
-                If ActiveEBTCardExists(fromIncomFamily) AndAlso EBTCardHasUnsentBenefitsOrTransactions(fromIncomFamily) Then
+                If ActiveEBTCardExists(fromIncomeFamily) AndAlso EBTCardHasUnsentBenefitsOrTransactions(fromIncomeFamily) Then
                     AddError(80012)
                     retVal = False
                     Ids.Add(View.FromParticiapntEBTCardPseudoID)
@@ -1612,14 +1612,14 @@ Public Class MergeUtilityViewPresenter
             retVal = False
         End If
 
-        Dim thisParticipant As cFamilyMember = FromFamily.cFamilyMemberList.FirstOrDefault(Function(fm) fm.ID = View.FromParticipant.FMem_ID)
+        Dim fromFamilyMember As cFamilyMember = FromFamily.cFamilyMemberList.FirstOrDefault(Function(fm) fm.ID = View.FromParticipant.FMem_ID)
 
         ' A parent or guardian may be deleted only when no other member of the family has
         ' participants.
-        If thisParticipant IsNot Nothing AndAlso thisParticipant.ParentGuardianIn Then
+        If fromFamilyMember IsNot Nothing AndAlso fromFamilyMember.ParentGuardianIn Then
             'determine if person is the ONLY participant in the family
             If FromFamily.cFamilyMemberList.Exists(Function(fm) fm.ID <> View.FromParticipant.FMem_ID AndAlso fm.cParticipantList.Count > 0) Then
-                AddError(80011, thisParticipant.FullNameFirstNameFirst, EndorserType)
+                AddError(80011, fromFamilyMember.FullNameFirstNameFirst, EndorserType)
                 retVal = False
             End If
         End If
@@ -2034,17 +2034,17 @@ Public Class MergeUtilityViewPresenter
                         Dim focusAppts = From thisAppt In _fromFamilyDataset.cAppointmentList
                                          Where thisAppt.AppointmentTypeCd.EqualsMe("1")
 
-                        Dim focusPartCheck As cBenefitFamily = _fromFamilyDataset.cBenefitFamilyDeletedList(0)
+                        Dim deletedFamily As cBenefitFamily = _fromFamilyDataset.cBenefitFamilyDeletedList(0)
 
                         'loop through the deleted family members and remove their participants from the Family's Appointment
-                        For Each deletedMember In focusPartCheck.cFamilyMemberDeletedList
+                        For Each deletedMember In deletedFamily.cFamilyMemberDeletedList
                             ' Only the first participant of each deleted member is used, so each
                             ' deleted member is expected to carry at least one participant.
-                            Dim partto As cParticipant = deletedMember.cParticipantList(0)
+                            Dim deletedParticipant As cParticipant = deletedMember.cParticipantList(0)
                             For Each appt In focusAppts
                                 Dim counter As Integer = 0
                                 Do While counter < appt.cAppointmentParticipantList.Count
-                                    If appt.cAppointmentParticipantList(counter).Part_ID.Equals(partto.ID) Then
+                                    If appt.cAppointmentParticipantList(counter).Part_ID.Equals(deletedParticipant.ID) Then
                                         appt.cAppointmentParticipantDeletedList.Add(appt.cAppointmentParticipantList(counter))
                                         appt.cAppointmentParticipantList.RemoveAt(counter)
                                     Else
@@ -2113,11 +2113,11 @@ Public Class MergeUtilityViewPresenter
 
                         'Remove the Deleted Members from the From Participant's Appointment(s)
                         If fromFamilyDeleted Then
-                            For Each partto In FromFamily.cFamilyMemberDeletedList
+                            For Each deletedMember In FromFamily.cFamilyMemberDeletedList
                                 For Each appt In _fromFamilyDataset.cAppointmentList
                                     Dim counter As Integer = 0
                                     Do While counter < appt.cAppointmentParticipantList.Count
-                                        If appt.cAppointmentParticipantList(counter).Part_ID.Equals(partto.cParticipantList(0).ID) Then
+                                        If appt.cAppointmentParticipantList(counter).Part_ID.Equals(deletedMember.cParticipantList(0).ID) Then
                                             appt.cAppointmentParticipantDeletedList.Add(appt.cAppointmentParticipantList(counter))
                                             appt.cAppointmentParticipantList.RemoveAt(counter)
                                         Else
@@ -2130,7 +2130,7 @@ Public Class MergeUtilityViewPresenter
                                 For Each SignatureImage In FromFamily.cSignatureImageList
                                     ' Any signature image still linked to the deleted member has
                                     ' its member link cleared.
-                                    If SignatureImage.FMem_ID.HasValue AndAlso SignatureImage.FMem_ID.Value.Equals(partto.cParticipantList(0).FMem_ID) Then
+                                    If SignatureImage.FMem_ID.HasValue AndAlso SignatureImage.FMem_ID.Value.Equals(deletedMember.cParticipantList(0).FMem_ID) Then
                                         SignatureImage.FMem_ID = Guid.Empty
                                     End If
                                 Next
